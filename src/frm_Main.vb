@@ -33,9 +33,8 @@ Public Class frm_Main
         If folderIn <> "" Then
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(folderIn)
 
-                ' EndsWith is case-sensitive, so ".XLS" files are not matched. ".xlsx" files are
-                ' not matched either.
-                If foundFile.ToString.EndsWith(".xls") Then
+                ' EndsWith ignores case, so ".XLS" files are matched too. ".xlsx" files are not.
+                If foundFile.ToString.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
                     lb_files.Items.Add(foundFile.ToString)
                     counter += 1
                 End If
@@ -82,7 +81,7 @@ Public Class frm_Main
             ' starts.
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(folderIn)
 
-                If foundFile.ToString.EndsWith(".xls") Then
+                If foundFile.ToString.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
 
                     xlsFiles += 1
 
@@ -107,19 +106,19 @@ Public Class frm_Main
 
                             For Each foundFile As String In My.Computer.FileSystem.GetFiles(folderIn)
 
-                                If foundFile.ToString.EndsWith(".xls") Then
+                                If foundFile.ToString.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
                                     iFile += 1
 
                                     ' Progress is reported before each file opens. With 3 files,
                                     ' 1/3*100 = 33.3 rounds to 33, then 67, then 100.
                                     bworkwer.ReportProgress((iFile / xlsFiles) * 100)
 
-                                    ' i points just past the last backslash, so Substring(i) & "x"
+                                    ' i points just past the last path separator, so Substring(i) & "x"
                                     ' turns "a.xls" into "a.xlsx".
-                                    i = foundFile.ToString.LastIndexOf("\") + 1
+                                    i = foundFile.ToString.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1
 
                                     xlWorkBook = xlApp.Workbooks.Open(foundFile)
-                                    xlWorkBook.SaveAs(folderOut + "\" + foundFile.ToString.Substring(i) + "x", XlFileFormat.xlOpenXMLWorkbook)
+                                    xlWorkBook.SaveAs(folderOut + IO.Path.DirectorySeparatorChar + foundFile.ToString.Substring(i) + "x", XlFileFormat.xlOpenXMLWorkbook)
                                     xlWorkBook.Close()
 
                                 End If

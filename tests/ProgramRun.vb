@@ -1,22 +1,45 @@
+Imports System.Collections.Concurrent
 Imports System.Reflection
 Imports System.Threading
 
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
 ''' <summary>
-''' Starts the program through its entry point (My.Application with frm_Main as its main form) on
-''' a thread of its own, and works its windows from the test's thread as a user would.
+''' Starts the program through its entry point (My.Application with frm_Main as its main form) and
+''' works its windows from the test's thread as a user would. Every run shares one UI thread, since
+''' Mono's Windows Forms posts the background worker's events to the first thread that used it.
 ''' </summary>
 Friend Class ProgramRun
 
-    Private ReadOnly ui As New Thread(Sub() GetType(XLStoXLSX1.frm_Main).Assembly.EntryPoint.Invoke(Nothing, {New String() {}}))
+    Private Shared ReadOnly starts As New BlockingCollection(Of ManualResetEventSlim)
+    Private Shared ReadOnly ui As Thread = StartUiThread()
+    Private ReadOnly ended As New ManualResetEventSlim()
     Friend ReadOnly Main As Form
 
     Sub New()
-        ui.SetApartmentState(ApartmentState.STA)
-        ui.Start()
+        ' A run that a failed test left open is closed first.
+        For Each form In Application.OpenForms.Cast(Of Form).ToArray()
+            form.BeginInvoke(New Action(AddressOf form.Close))
+        Next
+        Until(Function() Application.OpenForms.Count = 0, "the last run to close")
+        starts.Add(ended)
         Main = WaitFor("XLS to XLSX")
     End Sub
+
+    Private Shared Function StartUiThread() As Thread
+        Dim thread As New Thread(Sub()
+                                     For Each done In starts.GetConsumingEnumerable()
+                                         Try
+                                             GetType(XLStoXLSX1.frm_Main).Assembly.EntryPoint.Invoke(Nothing, {New String() {}})
+                                         Finally
+                                             done.Set()
+                                         End Try
+                                     Next
+                                 End Sub) With {.IsBackground = True}
+        thread.SetApartmentState(ApartmentState.STA)
+        thread.Start()
+        Return thread
+    End Function
 
     Shared Function NewFolder(ParamArray files As String()) As String
         Dim folder = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString())
@@ -87,7 +110,7 @@ Friend Class ProgramRun
     End Function
 
     Sub WaitEnd()
-        Assert.True(ui.Join(60000), "the program did not end")
+        Assert.True(ended.Wait(60000), "the program did not end")
     End Sub
 
 End Class
