@@ -73,7 +73,7 @@ Public Class frm_Main
 
     Private Sub bworkwer_DoWork(sender As Object, e As DoWorkEventArgs) Handles bworkwer.DoWork
 
-        pbar_1.Value = 0
+        bworkwer.ReportProgress(0)
         Dim xlsFiles As Integer = 0
 
         If folderIn <> "" Then

@@ -38,10 +38,15 @@ Public Class ConvertTests
         WriteXls(Path.Combine(folderIn, "two.xls"), "second")
         Dim program As New ProgramRun
         Dim bar = CType(program.Main.Controls("pbar_1"), ProgressBar)
+        ' The bar is only changed on the form's thread, never on the worker's.
+        Dim formThread = CInt(program.Main.Invoke(Function() Threading.Thread.CurrentThread.ManagedThreadId))
+        Dim changedOn As New Concurrent.ConcurrentBag(Of Integer)
+        AddHandler bar.Invalidated, Sub() changedOn.Add(Threading.Thread.CurrentThread.ManagedThreadId)
 
         Assert.Equal("All files converted! Closing program", program.Convert(folderIn, folderOut, "Done!"))
 
         Assert.Equal(100, bar.Value)
+        Assert.All(changedOn, Sub(thread) Assert.Equal(formThread, thread))
         Assert.Equal({"one.xlsx", "two.xlsx"}, Directory.GetFiles(folderOut).Select(AddressOf Path.GetFileName).OrderBy(Function(f) f))
         For Each name In {"one", "two"}
             Using xls = IO.File.OpenRead(Path.Combine(folderIn, name & ".xls")), xlsx = IO.File.OpenRead(Path.Combine(folderOut, name & ".xlsx"))
