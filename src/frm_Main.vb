@@ -154,7 +154,7 @@ Public Class frm_Main
             ' Any exception stops the rest of the batch. Files already saved stay in the output
             ' folder.
             MsgBox("Critical error: Make sure you have writing rights on the output folder." + Chr(13) + Chr(10) +
-                   "If you don't think that's the problem please email me!", MsgBoxStyle.Critical, "Critical")
+                   "If you don't think that's the problem please email me!" + Chr(13) + Chr(10) + ex.Message, MsgBoxStyle.Critical, "Critical")
 
         End Try
 
