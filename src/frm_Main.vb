@@ -153,8 +153,8 @@ Public Class frm_Main
 
             ' Any exception stops the rest of the batch. Files already saved stay in the output
             ' folder.
-            MsgBox("Critical error: Make sure you have writing rights on the output folder." + Chr(13) + Chr(10) +
-                   "If you don't think that's the problem please email me!" + Chr(13) + Chr(10) + ex.Message, MsgBoxStyle.Critical, "Critical")
+            MsgBox("Critical error: Make sure you have writing rights on the output folder." + vbCrLf +
+                   "If you don't think that's the problem please email me!" + vbCrLf + ex.Message, MsgBoxStyle.Critical, "Critical")
 
         End Try
 
@@ -170,11 +170,11 @@ Public Class frm_Main
         Me.Enabled = True
 
         If e.Cancelled Then
-            MsgBox("Critical error! Please email me the following message:" + Chr(13) + Chr(10) + e.Error.Message,
+            MsgBox("Critical error! Please email me the following message:" + vbCrLf + e.Error.Message,
                    MsgBoxStyle.Critical, "Critical error!")
 
         ElseIf e.Error IsNot Nothing Then
-            MsgBox("Critical error! Please email me the following message:" + Chr(13) + Chr(10) + e.Error.Message,
+            MsgBox("Critical error! Please email me the following message:" + vbCrLf + e.Error.Message,
                    MsgBoxStyle.Critical, "Critical error!")
 
         Else
