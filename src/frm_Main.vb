@@ -24,7 +24,7 @@ Public Class frm_Main
 
         foldb.ShowDialog()
 
-        folderIn = foldb.SelectedPath.ToString
+        folderIn = foldb.SelectedPath
 
         tb_folderIn.Text = folderIn
 
@@ -34,8 +34,8 @@ Public Class frm_Main
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(folderIn)
 
                 ' EndsWith ignores case, so ".XLS" files are matched too. ".xlsx" files are not.
-                If foundFile.ToString.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
-                    lb_files.Items.Add(foundFile.ToString)
+                If foundFile.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
+                    lb_files.Items.Add(foundFile)
                     counter += 1
                 End If
 
@@ -54,7 +54,7 @@ Public Class frm_Main
 
         foldb.ShowDialog()
 
-        folderOut = foldb.SelectedPath.ToString
+        folderOut = foldb.SelectedPath
 
         tb_folderOut.Text = folderOut
     End Sub
@@ -81,7 +81,7 @@ Public Class frm_Main
             ' starts.
             For Each foundFile As String In My.Computer.FileSystem.GetFiles(folderIn)
 
-                If foundFile.ToString.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
+                If foundFile.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
 
                     xlsFiles += 1
 
@@ -106,7 +106,7 @@ Public Class frm_Main
 
                             For Each foundFile As String In My.Computer.FileSystem.GetFiles(folderIn)
 
-                                If foundFile.ToString.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
+                                If foundFile.EndsWith(".xls", StringComparison.OrdinalIgnoreCase) Then
                                     iFile += 1
 
                                     ' Progress is reported before each file opens. With 3 files,
@@ -115,10 +115,10 @@ Public Class frm_Main
 
                                     ' i points just past the last path separator, so Substring(i) & "x"
                                     ' turns "a.xls" into "a.xlsx".
-                                    i = foundFile.ToString.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1
+                                    i = foundFile.LastIndexOf(IO.Path.DirectorySeparatorChar) + 1
 
                                     xlWorkBook = xlApp.Workbooks.Open(foundFile)
-                                    xlWorkBook.SaveAs(folderOut + IO.Path.DirectorySeparatorChar + foundFile.ToString.Substring(i) + "x", XlFileFormat.xlOpenXMLWorkbook)
+                                    xlWorkBook.SaveAs(folderOut + IO.Path.DirectorySeparatorChar + foundFile.Substring(i) + "x", XlFileFormat.xlOpenXMLWorkbook)
                                     xlWorkBook.Close()
 
                                 End If
